@@ -324,7 +324,7 @@ Public Class Form1
     ''' <param name="_TwrJ_eSklepID">ID eSklepu</param>
     Private Function Przygotuj_Plik_CENEO(_czy_Maly_Plik As Boolean, _Symbol_Magazynu As String, _CenaLP1 As Integer, _TwrJ_eSklepID As Integer) As String
 
-        LOG_Zapisz_do_LOGu("Start zapytania SQL...", "", "Ścieżka do plików LOG")
+        LOG_Zapisz_do_LOGu("Start zapytania SQL...", "", "Katalog LOG na dysku")
         writeFileLOG.Flush()
 
         Dim __adres_URL_Zdjęć As String = JK_LastChar(Rejestr_Odczytaj("Adres URL zdjęć towarów", False).ToString.Trim, "/")
@@ -493,24 +493,24 @@ Public Class Form1
 
         Dim dt_Oferty As DataTable = Tabela_WykonajPolecenie_ExecuteReader(zapytanie, False, 0)
 
-        LOG_Zapisz_do_LOGu("Koniec zapytania SQL.", "", "Ścieżka do plików LOG")
+        LOG_Zapisz_do_LOGu("Koniec zapytania SQL.", "", "Katalog LOG na dysku")
         writeFileLOG.Flush()
 
         If dt_Oferty.Rows.Count > 0 Then
             ' A NULL here means some concatenated value was NULL. The caller treats the
             ' returned "" as nothing to write.
             If IsDBNull(dt_Oferty.Rows(0).Item(0)) Then
-                LOG_Zapisz_do_LOGu("Błąd! Wynik zapytania SQL zwrócił NULL!", "", "Ścieżka do plików LOG")
+                LOG_Zapisz_do_LOGu("Błąd! Wynik zapytania SQL zwrócił NULL!", "", "Katalog LOG na dysku")
                 writeFileLOG.Flush()
                 Return ""
             Else
-                LOG_Zapisz_do_LOGu("Wynik zapytania SQL dane pobrane.", "", "Ścieżka do plików LOG")
+                LOG_Zapisz_do_LOGu("Wynik zapytania SQL dane pobrane.", "", "Katalog LOG na dysku")
                 writeFileLOG.Flush()
                 ' The feed is the single column of the first row.
                 Return dt_Oferty.Rows(0).Item(0)
             End If
         Else
-            LOG_Zapisz_do_LOGu("Błąd! Wynik zapytania SQL brak danych do wysyłki (Rows.Count = 0) !", "", "Ścieżka do plików LOG")
+            LOG_Zapisz_do_LOGu("Błąd! Wynik zapytania SQL brak danych do wysyłki (Rows.Count = 0) !", "", "Katalog LOG na dysku")
             writeFileLOG.Flush()
             Return ""
         End If
