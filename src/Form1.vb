@@ -309,6 +309,9 @@ Public Class Form1
     Private Sub NotifyIcon1_MouseDoubleClick(sender As Object, e As MouseEventArgs) Handles NotifyIcon1.MouseDoubleClick
 
         Me.WindowState = FormWindowState.Normal
+        ' Under Mono the window that ShowInTaskbar recreated reports Normal while it is still
+        ' minimized, so setting the state alone does not bring it back; Activate does.
+        Me.Activate()
 
     End Sub
 
