@@ -338,9 +338,9 @@ Public Class Form1
         Dim zapytanie As String
 
         zapytanie = ""
-        ' Each image is saved as "<product id>#<number>.jpg", the same pattern the feed uses
-        ' for its image URLs.
-        zapytanie = zapytanie & " SELECT CDN.DaneBinarne.DAB_Wartosc, cast(Twr_TwrID as nvarchar(max)) + '#' + cast(ROW_NUMBER() OVER( ORDER BY TwA_TwAId ) as nvarchar(max)) + '.jpg' AS Towar " & vbNewLine
+        ' Each image is saved as "<product id>#<number>.jpg", numbered within its product in
+        ' TwA_TwAId order, the same names the feed uses for its image URLs.
+        zapytanie = zapytanie & " SELECT CDN.DaneBinarne.DAB_Wartosc, cast(Twr_TwrID as nvarchar(max)) + '#' + cast(ROW_NUMBER() OVER( PARTITION BY Twr_TwrID ORDER BY TwA_TwAId ) as nvarchar(max)) + '.jpg' AS Towar " & vbNewLine
         zapytanie = zapytanie & " FROM   CDN.DefAtrybuty INNER JOIN CDN.TwrAtrybuty ON CDN.DefAtrybuty.DeA_DeAId = CDN.TwrAtrybuty.TwA_DeAId INNER JOIN CDN.DaneBinarne ON CDN.TwrAtrybuty.TwA_DABID = CDN.DaneBinarne.DAB_DABID INNER JOIN CDN.Towary ON CDN.TwrAtrybuty.TwA_TwrId = CDN.Towary.Twr_TwrId " & vbNewLine
         ' The subquery keeps only products that are active, shared to the selected eShop and
         ' held in the selected warehouse. Images are therefore saved only for products that
