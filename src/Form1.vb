@@ -117,147 +117,152 @@ Public Class Form1
         'LOG
         Dim __writeFileLOG As TextWriter = New StreamWriter(JK_LastChar(Rejestr_Odczytaj("Katalog LOG na dysku", False).ToString.Trim, "\") & "LOG_" & Format(Now, "yyyyMMdd_HHmmss") & ".txt", True)
 
-        Refresh()
-        TS_ProgressBar.Visible = True
-        TSL_Status.Text = "Eksportuję ..."
-        TSL_Status.Visible = True
+        ' The Finally part below closes the log and re-arms the timer even when a step throws
+        ' (a missing folder, a non-numeric setting); the exception still reaches the caller.
+        Try
+            Refresh()
+            TS_ProgressBar.Visible = True
+            TSL_Status.Text = "Eksportuję ..."
+            TSL_Status.Visible = True
 
-        ' The timer is stopped for the whole run so that Application.DoEvents below cannot let
-        ' a tick start a second export. It is re-armed at the end only when automatic export
-        ' is checked.
-        Timer1.Enabled = False
+            ' The timer is stopped for the whole run so that Application.DoEvents below cannot let
+            ' a tick start a second export. It is re-armed at the end, also after an error, only
+            ' when automatic export is checked.
+            Timer1.Enabled = False
 
-        Label_kolejne.Visible = False
+            Label_kolejne.Visible = False
 
-        If _Czy_Wersja_Demo Then
-            Call JK_Czy_Demo()
+            If _Czy_Wersja_Demo Then
+                Call JK_Czy_Demo()
+                TS_ProgressBar.Visible = False
+                TSL_Status.Visible = False
+                __writeFileLOG.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Wersja DEMO eksportuje 10 towarów!")
+                __writeFileLOG.Flush()
+            End If
+
+            Application.DoEvents()
+
+            Dim _Katalog_Dysk = JK_LastChar(Rejestr_Odczytaj("Katalog na dysku", False).ToString.Trim, "\")
+            Dim _Adres_FTP = JK_LastChar(Rejestr_Odczytaj("Adres FTP", False).ToString.Trim, "/")
+            Dim _Uzytkownik_FTP = Rejestr_Odczytaj("Użytkownik FTP", False).ToString.Trim
+            Dim _Haslo_FTP = Rejestr_Odczytaj("Hasło FTP", False).ToString.Trim
+            ' The setting asks about active mode, so the value is inverted. Only "TAK" (in any
+            ' case) turns passive mode off; any other value, including an empty one, uses passive.
+            Dim FTP_UsePassive = IIf(Rejestr_Odczytaj("FTP active <Tak/Nie>", False).ToString.Trim.ToUpper = "TAK", False, True)
+            Dim _Katalog_Dysk_Wysłane = JK_LastChar(Rejestr_Odczytaj("Katalog wysłanych na dysku", False).ToString.Trim, "\")
+
+            __writeFileLOG.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Generowanie pliku XML...")
+            __writeFileLOG.Flush()
+            ' Converting the stored string throws if it is not a whole number, before the feed is
+            ' generated.
+            Dim _ID_eSklepu As Integer = Rejestr_Odczytaj("ID eSklepu do eksportu", False).ToString.Trim
+
+            ' Only "Mały" selects the short feed; any other value builds the full one.
+            Dim _Maly_Plik As Boolean = IIf(Rejestr_Odczytaj("Rodzaj pliku < Mały / Duży >", False).ToString.Trim.ToUpper = "Mały".ToUpper, True, False)
+            Dim Twr_XML As String = Przygotuj_Plik_CENEO(_Maly_Plik, Rejestr_Odczytaj("Kod magazynu do wysyłki", False).ToString.Trim, CInt(Rejestr_Odczytaj("Numer ceny", False).ToString.Trim), _ID_eSklepu)
+
+            ' An empty result (NULL or no rows from the query) writes no new file. The upload loop
+            ' below still runs and sends any .xml files left in the directory.
+            If Not Twr_XML.Trim = "" Then
+                Dim UTF As New System.Text.UTF8Encoding()
+                ' Option "1" always writes Eksport_.xml, replacing the previous one. Any other
+                ' value writes Eksport_yyyy-MM-dd_HH.mm.ss.xml, so each run adds a file.
+                Dim writeToFile As New StreamWriter(_Katalog_Dysk & "Eksport_" & IIf(Rejestr_Odczytaj("Nazwa pliku wynikowego <1- stała / 2 - stała + datetime>", False).ToString.Trim = "1", "", Format(Now, "yyyy-MM-dd_HH.mm.ss")) & ".xml", False, UTF)
+                Twr_XML = JK_Konwertuj_Tekst_WIN_UTF8(Twr_XML)
+                writeToFile.Write(Twr_XML)
+                writeToFile.Flush()
+                writeToFile.Close()
+            End If
+
+            __writeFileLOG.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Wysyłka na FTP...")
+            __writeFileLOG.Flush()
+
+            ' Every .xml in the directory is sent, not only the one just written. Files whose
+            ' upload failed stay here and are sent again on the next run.
+            Dim Pliki As String() = IO.Directory.GetFiles(_Katalog_Dysk, "*.xml")
+
+            If Pliki.Length > 0 Then
+                For Each __plik In Pliki
+                    ' GetFiles returns full paths. Only the name is kept because it is joined to
+                    ' the FTP address and to both local directories.
+                    __plik = Mid(__plik, InStrRev(__plik, "\") + 1)
+
+                    Dim wiadomosc As String = "Eksport przebiegł pomyślnie."
+
+                    Try
+
+                        Dim reqFTP As FtpWebRequest
+                        reqFTP = DirectCast(FtpWebRequest.Create(_Adres_FTP & __plik), FtpWebRequest)
+
+                        reqFTP.Credentials = New NetworkCredential(_Uzytkownik_FTP, _Haslo_FTP)
+
+                        reqFTP.Method = WebRequestMethods.Ftp.UploadFile
+
+                        ' Read once per file. A non-numeric value throws inside the Try and is
+                        ' logged as a failed upload of that file.
+                        reqFTP.Timeout = CInt(Rejestr_Odczytaj("FTP Timeout (ms)", False).ToString.Trim)
+
+                        ' With Proxy set to Nothing, the request goes straight to the server
+                        ' instead of through the system proxy.
+                        reqFTP.Proxy = Nothing
+
+                        reqFTP.UsePassive = FTP_UsePassive
+
+                        Dim b() As Byte = File.ReadAllBytes(_Katalog_Dysk & __plik)
+
+                        Dim S As Stream = reqFTP.GetRequestStream()
+
+                        S.Write(b, 0, b.Length)
+
+                        S.Flush()
+                        S.Close()
+                        S.Dispose()
+
+                        'Move_File
+                        FileIO.FileSystem.MoveFile(_Katalog_Dysk & __plik, _Katalog_Dysk_Wysłane & __plik, overwrite:=True)
+
+                        wiadomosc = wiadomosc & " [" & __plik & "]"
+
+                        NotifyIcon1.ShowBalloonTip(1500, Me.Text, "Zakończono eksport danych." & vbCrLf & vbCrLf & wiadomosc, ToolTipIcon.Info)
+
+                        __writeFileLOG.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Zakończono eksport danych." & wiadomosc)
+                        __writeFileLOG.Flush()
+
+                    Catch ex As Exception
+                        ' The message is rebuilt for each file, so each log line names just one
+                        ' file.
+                        wiadomosc = "Eksport z błędami! [" & __plik & "] " & vbCrLf & ex.Message
+                        NotifyIcon1.ShowBalloonTip(150000, Me.Text, "Zakończono eksport danych." & vbCrLf & vbCrLf & wiadomosc, ToolTipIcon.Info)
+
+                        __writeFileLOG.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Zakończono eksport danych." & wiadomosc)
+                        __writeFileLOG.Flush()
+                    End Try
+
+                    Application.DoEvents()
+                Next
+
+            Else
+                NotifyIcon1.ShowBalloonTip(1500, Me.Text, "Zakończono eksport danych." & vbCrLf & vbCrLf & "Brak danych do eksportu.", ToolTipIcon.Info)
+
+                __writeFileLOG.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Zakończono eksport danych." & "Brak danych do eksportu.")
+                __writeFileLOG.Flush()
+            End If
+        Finally
+            __writeFileLOG.Flush()
+            __writeFileLOG.Close()
+
+            ' A manual run with automatic export unchecked leaves the timer off.
+            Timer1.Enabled = CheckBox_Automat.Checked
+            If CheckBox_Automat.Checked Then
+                __czas = Convert.ToInt64(NumericUpDown1.Value)
+                Label_kolejne.Text = "Kojejny eksport za " & __czas & " min."
+                Label_kolejne.Visible = True
+            End If
+
             TS_ProgressBar.Visible = False
-            TSL_Status.Visible = False
-            __writeFileLOG.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Wersja DEMO eksportuje 10 towarów!")
-            __writeFileLOG.Flush()
-        End If
-
-        Application.DoEvents()
-
-        Dim _Katalog_Dysk = JK_LastChar(Rejestr_Odczytaj("Katalog na dysku", False).ToString.Trim, "\")
-        Dim _Adres_FTP = JK_LastChar(Rejestr_Odczytaj("Adres FTP", False).ToString.Trim, "/")
-        Dim _Uzytkownik_FTP = Rejestr_Odczytaj("Użytkownik FTP", False).ToString.Trim
-        Dim _Haslo_FTP = Rejestr_Odczytaj("Hasło FTP", False).ToString.Trim
-        ' The setting asks about active mode, so the value is inverted. Only "TAK" (in any
-        ' case) turns passive mode off; any other value, including an empty one, uses passive.
-        Dim FTP_UsePassive = IIf(Rejestr_Odczytaj("FTP active <Tak/Nie>", False).ToString.Trim.ToUpper = "TAK", False, True)
-        Dim _Katalog_Dysk_Wysłane = JK_LastChar(Rejestr_Odczytaj("Katalog wysłanych na dysku", False).ToString.Trim, "\")
-
-        __writeFileLOG.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Generowanie pliku XML...")
-        __writeFileLOG.Flush()
-        ' Converting the stored string throws if it is not a whole number, before the feed is
-        ' generated.
-        Dim _ID_eSklepu As Integer = Rejestr_Odczytaj("ID eSklepu do eksportu", False).ToString.Trim
-
-        ' Only "Mały" selects the short feed; any other value builds the full one.
-        Dim _Maly_Plik As Boolean = IIf(Rejestr_Odczytaj("Rodzaj pliku < Mały / Duży >", False).ToString.Trim.ToUpper = "Mały".ToUpper, True, False)
-        Dim Twr_XML As String = Przygotuj_Plik_CENEO(_Maly_Plik, Rejestr_Odczytaj("Kod magazynu do wysyłki", False).ToString.Trim, CInt(Rejestr_Odczytaj("Numer ceny", False).ToString.Trim), _ID_eSklepu)
-
-        ' An empty result (NULL or no rows from the query) writes no new file. The upload loop
-        ' below still runs and sends any .xml files left in the directory.
-        If Not Twr_XML.Trim = "" Then
-            Dim UTF As New System.Text.UTF8Encoding()
-            ' Option "1" always writes Eksport_.xml, replacing the previous one. Any other
-            ' value writes Eksport_yyyy-MM-dd_HH.mm.ss.xml, so each run adds a file.
-            Dim writeToFile As New StreamWriter(_Katalog_Dysk & "Eksport_" & IIf(Rejestr_Odczytaj("Nazwa pliku wynikowego <1- stała / 2 - stała + datetime>", False).ToString.Trim = "1", "", Format(Now, "yyyy-MM-dd_HH.mm.ss")) & ".xml", False, UTF)
-            Twr_XML = JK_Konwertuj_Tekst_WIN_UTF8(Twr_XML)
-            writeToFile.Write(Twr_XML)
-            writeToFile.Flush()
-            writeToFile.Close()
-        End If
-
-        __writeFileLOG.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Wysyłka na FTP...")
-        __writeFileLOG.Flush()
-
-        ' Every .xml in the directory is sent, not only the one just written. Files whose
-        ' upload failed stay here and are sent again on the next run.
-        Dim Pliki As String() = IO.Directory.GetFiles(_Katalog_Dysk, "*.xml")
-
-        If Pliki.Length > 0 Then
-            For Each __plik In Pliki
-                ' GetFiles returns full paths. Only the name is kept because it is joined to
-                ' the FTP address and to both local directories.
-                __plik = Mid(__plik, InStrRev(__plik, "\") + 1)
-
-                Dim wiadomosc As String = "Eksport przebiegł pomyślnie."
-
-                Try
-
-                    Dim reqFTP As FtpWebRequest
-                    reqFTP = DirectCast(FtpWebRequest.Create(_Adres_FTP & __plik), FtpWebRequest)
-
-                    reqFTP.Credentials = New NetworkCredential(_Uzytkownik_FTP, _Haslo_FTP)
-
-                    reqFTP.Method = WebRequestMethods.Ftp.UploadFile
-
-                    ' Read once per file. A non-numeric value throws inside the Try and is
-                    ' logged as a failed upload of that file.
-                    reqFTP.Timeout = CInt(Rejestr_Odczytaj("FTP Timeout (ms)", False).ToString.Trim)
-
-                    ' With Proxy set to Nothing, the request goes straight to the server
-                    ' instead of through the system proxy.
-                    reqFTP.Proxy = Nothing
-
-                    reqFTP.UsePassive = FTP_UsePassive
-
-                    Dim b() As Byte = File.ReadAllBytes(_Katalog_Dysk & __plik)
-
-                    Dim S As Stream = reqFTP.GetRequestStream()
-
-                    S.Write(b, 0, b.Length)
-
-                    S.Flush()
-                    S.Close()
-                    S.Dispose()
-
-                    'Move_File
-                    FileIO.FileSystem.MoveFile(_Katalog_Dysk & __plik, _Katalog_Dysk_Wysłane & __plik, overwrite:=True)
-
-                    wiadomosc = wiadomosc & " [" & __plik & "]"
-
-                    NotifyIcon1.ShowBalloonTip(1500, Me.Text, "Zakończono eksport danych." & vbCrLf & vbCrLf & wiadomosc, ToolTipIcon.Info)
-
-                    __writeFileLOG.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Zakończono eksport danych." & wiadomosc)
-                    __writeFileLOG.Flush()
-
-                Catch ex As Exception
-                    ' The message is rebuilt for each file, so each log line names just one
-                    ' file.
-                    wiadomosc = "Eksport z błędami! [" & __plik & "] " & vbCrLf & ex.Message
-                    NotifyIcon1.ShowBalloonTip(150000, Me.Text, "Zakończono eksport danych." & vbCrLf & vbCrLf & wiadomosc, ToolTipIcon.Info)
-
-                    __writeFileLOG.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Zakończono eksport danych." & wiadomosc)
-                    __writeFileLOG.Flush()
-                End Try
-
-                Application.DoEvents()
-            Next
-
-        Else
-            NotifyIcon1.ShowBalloonTip(1500, Me.Text, "Zakończono eksport danych." & vbCrLf & vbCrLf & "Brak danych do eksportu.", ToolTipIcon.Info)
-
-            __writeFileLOG.WriteLine(Format(Now, "yyyy-MM-dd HH:mm:ss") & " ; Zakończono eksport danych." & "Brak danych do eksportu.")
-            __writeFileLOG.Flush()
-        End If
-        __writeFileLOG.Flush()
-        __writeFileLOG.Close()
-
-        ' A manual run with automatic export unchecked leaves the timer off.
-        Timer1.Enabled = CheckBox_Automat.Checked
-        If CheckBox_Automat.Checked Then
-            __czas = Convert.ToInt64(NumericUpDown1.Value)
-            Label_kolejne.Text = "Kojejny eksport za " & __czas & " min."
-            Label_kolejne.Visible = True
-        End If
-
-        TS_ProgressBar.Visible = False
-        TSL_Status.Visible = True
-        TSL_Status.Text = "Oczekiwanie na eksport..."
+            TSL_Status.Visible = True
+            TSL_Status.Text = "Oczekiwanie na eksport..."
+        End Try
 
     End Sub
 

@@ -19,6 +19,15 @@ Public Class WindowTests
             Assert.Equal("Kojejny eksport za 2 min.", f.Label_kolejne.Text)
             Assert.True(File.Exists(k & "ftp/Eksport_.xml"))
             Assert.True(f.Timer1.Enabled)
+            ' A failed export still closes its log and leaves the countdown running.
+            Directory.Delete(k & "eksport")
+            Wywolaj(f.Timer1, "OnTick", EventArgs.Empty)
+            Dim blad = Assert.Throws(Of Reflection.TargetInvocationException)(Sub() Wywolaj(f.Timer1, "OnTick", EventArgs.Empty))
+            Assert.IsType(Of DirectoryNotFoundException)(blad.InnerException)
+            Assert.True(f.Timer1.Enabled)
+            For Each plik In Directory.GetFiles(k & "log", "LOG_*")
+                File.Open(plik, FileMode.Open, FileAccess.ReadWrite, FileShare.None).Dispose()
+            Next
         End Using
         Using f As New Form1, ikona = f.NotifyIcon1
             f.Show()
