@@ -210,13 +210,14 @@ Public Class Form1
 
                         Dim b() As Byte = File.ReadAllBytes(_Katalog_Dysk & __plik)
 
-                        Dim S As Stream = reqFTP.GetRequestStream()
+                        Using S As Stream = reqFTP.GetRequestStream()
 
-                        S.Write(b, 0, b.Length)
+                            S.Write(b, 0, b.Length)
 
-                        S.Flush()
-                        S.Close()
-                        S.Dispose()
+                            S.Flush()
+                            S.Close()
+                            S.Dispose()
+                        End Using
 
                         'Move_File
                         FileIO.FileSystem.MoveFile(_Katalog_Dysk & __plik, _Katalog_Dysk_Wysłane & __plik, overwrite:=True)
