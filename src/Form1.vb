@@ -57,7 +57,6 @@ Public Class Form1
 
         Module_JK_Tabele._Wspolpraca_Z_Optima = True
         Module_JK_Tabele._Sprawdzac_Wersje = False
-        TSMI_AutoStart.Visible = True
         Call Ustal_Connection(Me, True, "KB;KP", True)
         ' If Tag is False after the connection step, the whole process ends before the form is
         ' shown.
@@ -215,8 +214,6 @@ Public Class Form1
                             S.Write(b, 0, b.Length)
 
                             S.Flush()
-                            S.Close()
-                            S.Dispose()
                         End Using
 
                         'Move_File
