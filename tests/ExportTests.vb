@@ -7,7 +7,7 @@ Public Class ExportTests
     End Function
 
     <Fact>
-    Public Sub J3_PelnyPlik_WyslanyNaFTP()
+    Public Sub PelnyPlik_WyslanyNaFTP()
         Dim k = Przygotuj()
         Eksportuj()
         Dim xml = Tekst(k, "ftp", "Eksport_.xml")
@@ -29,7 +29,7 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub J4_MalyPlik_TylkoAtrybuty()
+    Public Sub MalyPlik_TylkoAtrybuty()
         Dim k = Przygotuj()
         Rejestr_Zapisz("Rodzaj pliku < Mały / Duży >", "Mały", False)
         Eksportuj()
@@ -40,7 +40,7 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub J5_J6_BladFTP_PlikZostajeIIdzieNastepnym()
+    Public Sub BladFTP_PlikZostajeIIdzieNastepnym()
         Dim k = Przygotuj()
         Dim adres = Rejestr_Odczytaj("Adres FTP", False)
         Rejestr_Zapisz("Adres FTP", "ftp://127.0.0.1:1/", False)
@@ -57,7 +57,7 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub J7_BrakCenyONumerze_NULL_BezPliku()
+    Public Sub BrakCenyONumerze_NULL_BezPliku()
         Dim k = Przygotuj()
         Rejestr_Zapisz("Numer ceny", "9", False)
         Eksportuj()
@@ -66,7 +66,7 @@ Public Class ExportTests
     End Sub
 
     <Fact>
-    Public Sub J12_Demo_DziesiecTowarow()
+    Public Sub Demo_DziesiecTowarow()
         Dim k = Przygotuj()
         Using f As New Form1, ikona = f.NotifyIcon1
             Try

@@ -1,7 +1,7 @@
 Imports Microsoft.Win32
 
 ''' <summary>
-''' Settings of a test run: the SQL Server stand-in (tests/run starts it on 127.0.0.1:14330)
+''' Settings of a test run: the SQL Server stand-in (run.sh starts it on 127.0.0.1:14330)
 ''' and the FTP server (127.0.0.1:2121, user ceneo, root /tmp/jk_ceneo).
 ''' </summary>
 Module Pomoc

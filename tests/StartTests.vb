@@ -1,7 +1,7 @@
 Public Class StartTests
 
     <Fact>
-    Public Sub J1_Start_ParametryPolaczenieOkno()
+    Public Sub Start_ParametryPolaczenieOkno()
         Wyczysc()
         Rejestr_Zapisz("Numer ceny", "3", False)
         Using f As New Form1, ikona = f.NotifyIcon1
@@ -22,7 +22,7 @@ Public Class StartTests
     End Sub
 
     <Fact>
-    Public Sub J2_BrakPolaczenia_AnulujZostawiaTagFalse()
+    Public Sub BrakPolaczenia_AnulujZostawiaTagFalse()
         Przygotuj()
         Rejestr_Zapisz("Serwer SQL", "127.0.0.1,1", False)
         Dim komunikat = ""

@@ -3,7 +3,7 @@ Imports Microsoft.Win32
 Public Class WindowTests
 
     <Fact>
-    Public Sub J8_EksportAutomatyczny_OdliczaIEksportuje()
+    Public Sub EksportAutomatyczny_OdliczaIEksportuje()
         Dim k = Przygotuj()
         Using f As New Form1, ikona = f.NotifyIcon1
             f.Show()
@@ -37,7 +37,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub J9_ZminimalizowaneWZasobniku_DwuklikPrzywraca()
+    Public Sub ZminimalizowaneWZasobniku_DwuklikPrzywraca()
         Przygotuj()
         Using f As New Form1, ikona = f.NotifyIcon1
             f.WindowState = FormWindowState.Minimized
@@ -56,7 +56,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub J10_Opcje_ZapisaneICzytanePrzezEksport()
+    Public Sub Opcje_ZapisaneICzytanePrzezEksport()
         Dim k = Przygotuj()
         Dim lista As DataGridViewComboBoxCell = Nothing
         WOknieOpcji(Sub(o)
@@ -80,7 +80,7 @@ Public Class WindowTests
     End Sub
 
     <Fact>
-    Public Sub J11_Autostart_WlaczaIWylacza()
+    Public Sub Autostart_WlaczaIWylacza()
         Przygotuj()
         Dim run = "HKEY_CURRENT_USER\Software\Microsoft\Windows\CurrentVersion\Run"
         Using f As New Form1, ikona = f.NotifyIcon1
