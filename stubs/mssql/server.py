@@ -24,7 +24,7 @@ class Err(Exception):
     pass
 
 
-class G(list):
+class Bracketed(list):
     """A bracketed part of a statement: kind '(' or 'case' (CASE ... END)."""
     def __init__(self, kind):
         super().__init__()
@@ -36,7 +36,7 @@ def word(item, *words):
 
 
 def tokens(text):
-    root = G('(')
+    root = Bracketed('(')
     stack = [root]
     for m in TOKEN.finditer(text):
         s, b, v, n, w, o = m.groups()
@@ -45,7 +45,7 @@ def tokens(text):
         if t is None:
             continue
         if t == ('o', '(') or word(t, 'case'):
-            stack[-1].append(G('(' if t[0] == 'o' else 'case'))
+            stack[-1].append(Bracketed('(' if t[0] == 'o' else 'case'))
             stack.append(stack[-1][-1])
         elif t == ('o', ')') or (word(t, 'end') and stack[-1].kind == 'case'):
             stack.pop()
@@ -67,7 +67,7 @@ def split(items, sep=('o', ',')):
 
 
 def raw(items):
-    return ' '.join('(' + raw(i) + ')' if isinstance(i, G) else i[1] for i in items)
+    return ' '.join('(' + raw(i) + ')' if isinstance(i, Bracketed) else i[1] for i in items)
 
 
 def param(var):
@@ -80,7 +80,7 @@ def sql(items, sub):
     """T-SQL expression or query text for SQLite; sub maps a function's parameters to its arguments."""
     items, limit = list(items), ''
     if len(items) > 2 and word(items[0], 'select') and word(items[1], 'top'):
-        limit = ' LIMIT ' + (sql(items[2], sub) if isinstance(items[2], G) else items[2][1])
+        limit = ' LIMIT ' + (sql(items[2], sub) if isinstance(items[2], Bracketed) else items[2][1])
         del items[1:3]
     out, seg = [], []
     for it in items + [None]:
@@ -105,13 +105,13 @@ def emit(seg, sub):
     while i < len(seg):
         it = seg[i]
         nxt = seg[i + 1] if i + 1 < len(seg) else None
-        if isinstance(it, G):
+        if isinstance(it, Bracketed):
             out.append('(' + sql(it, sub) + ')' if it.kind == '(' else 'CASE ' + sql(it, sub) + ' END')
-        elif word(it, 'cast') and isinstance(nxt, G):
+        elif word(it, 'cast') and isinstance(nxt, Bracketed):
             at = max(j for j, x in enumerate(nxt) if word(x, 'as'))
             out.append("tcast(%s, '%s')" % (sql(nxt[:at], sub), raw(nxt[at + 1:])))
             i += 1
-        elif it[0] == 'w' and nxt == ('o', '.') and i + 3 < len(seg) and isinstance(seg[i + 3], G) and \
+        elif it[0] == 'w' and nxt == ('o', '.') and i + 3 < len(seg) and isinstance(seg[i + 3], Bracketed) and \
                 seg[i + 2][1].lower() in set(FUNCS) | {'twrgrupa'}:
             name, args = seg[i + 2][1].lower(), [sql(a, sub) for a in split(seg[i + 3])]
             if name in FUNCS:  # inline table function: its query, with the arguments in place
@@ -223,9 +223,9 @@ def parse(items, i):
         return (k, items[i + 1:j], body, other), n
     if k == 'create':
         f = next(j for j, x in enumerate(items) if word(x, 'function'))
-        p = next(j for j in range(f, len(items)) if isinstance(items[j], G))
+        p = next(j for j in range(f, len(items)) if isinstance(items[j], Bracketed))
         body = items[next(j for j, x in enumerate(items) if word(x, 'return')) + 1:]
-        body = body[0] if len(body) == 1 and isinstance(body[0], G) else body
+        body = body[0] if len(body) == 1 and isinstance(body[0], Bracketed) else body
         FUNCS[items[p - 1][1].lower()] = ([a[0][1] for a in split(items[p])], body)
         return ('block', []), len(items)
     if k not in STARTS:
@@ -256,7 +256,7 @@ class Batch:
             for s in a:
                 self.run(s)
         elif k in ('if', 'while'):
-            cond = G('case')
+            cond = Bracketed('case')
             cond += [('w', 'when')] + a + [('w', 'then'), ('n', '1'), ('w', 'else'), ('n', '0')]
             if k == 'if':
                 if self.value([cond]):
